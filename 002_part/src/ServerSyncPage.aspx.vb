@@ -38,7 +38,7 @@ Partial Class ServerSyncPage
         localResponse = MasterSync.ReceiveSyncRequest(xLicense, requestInputStream)
 
         'SYNCED
-        Dim ok As Boolean = MasterSync.StreamSyncResponse(localResponse, xLicense.saltKey)
+        MasterSync.StreamSyncResponse(localResponse, xLicense.saltKey)
     End Sub
 #End Region
 

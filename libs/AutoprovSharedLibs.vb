@@ -1,0 +1,8 @@
+Namespace AutoprovSharedLibs.Enums
+    Public Class Services
+        Public Enum ServiceType
+            Unknown
+            MasterSync
+        End Enum
+    End Class
+End Namespace
