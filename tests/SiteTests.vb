@@ -6,6 +6,7 @@ Imports Xunit
 ''' J1-J3 through the running site: ./test serves a copy of the site folder, with this project's
 ''' config.ini, at SITE_URL.
 ''' </summary>
+<Collection("database")>
 Public Class SiteTests
     Public Shared ReadOnly SiteUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8090/")
 
@@ -14,9 +15,15 @@ Public Class SiteTests
     End Function
 
     <Fact>
-    Public Sub J1_BeginRequest_PutsTheUnlicensedLicenceIntoApplicationState()
-        ' srv.aspx reads the licence that Global_BeginRequest stored; the stand-in refuses.
-        Dim body As Byte() = New WebClient().UploadData(SiteUrl & "srv.aspx?master_sync", "POST", New Byte() {})
+    Public Sub J1_BeginRequest_StoresTheLicence_ThatSrvAspxAnswersWith()
+        ' srv.aspx reads the licence that Global_BeginRequest stored; the stand-in refuses, and the
+        ' refusal comes back encrypted (its saltKey is empty) as the whole data.bin body.
+        Dim request As New AutoprovLibs.v2.Structures.Sync.SyncRequest With {.TargetServer = "any"}
+        Dim client As New WebClient()
+        Dim body As Byte() = client.UploadData(SiteUrl & "srv.aspx?master_sync", "POST", HelpersObnorelPublic.Data.SerializeObject(request, True, Nothing))
+        Assert.Equal("application/octet-stream", client.ResponseHeaders("Content-Type"))
+        Assert.Equal("attachment; filename=data.bin", client.ResponseHeaders("Content-Disposition"))
+        Assert.Equal(body.Length.ToString(), client.ResponseHeaders("Content-Length"))
         Dim answer As SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of SyncResponse)(body, True, Nothing)
         Assert.Equal(ErrorType.MASTER_SYNC_IS_DISABLED, Assert.Single(answer.Errors).Type)
     End Sub

@@ -1,0 +1,41 @@
+Imports MySqlConnector
+
+''' <summary>
+''' The tests' database (tests/config.ini), through the site's own connection helpers.
+''' </summary>
+Public Module TestDb
+    Public Sub Reset()
+        HelpersAutoprov.Application.SetDbConnectionsII(True)
+        Exec("DELETE FROM ninja_keys_license_codes; DELETE FROM ninja_keys_license_codes_params; " &
+             "DELETE FROM ninja_keys_license_codes_phoneids; DELETE FROM sync_phoneids_deletes")
+    End Sub
+
+    ''' <summary>Runs the SQL with @p0, @p1, ... bound to the values.</summary>
+    Public Sub Exec(ByVal sql As String, ParamArray values As Object())
+        Using conn As MySqlConnection = HelpersObnorelPublic.SQL2.Open()
+            Using cmd As New MySqlCommand(sql, conn)
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Public Function Rows(ByVal sql As String) As List(Of String)
+        Dim list As New List(Of String)
+        Using conn As MySqlConnection = HelpersObnorelPublic.SQL2.Open()
+            Using reader As MySqlDataReader = New MySqlCommand(sql, conn).ExecuteReader()
+                While reader.Read()
+                    list.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(Function(i) Format(reader(i)))))
+                End While
+            End Using
+        End Using
+        Return list
+    End Function
+
+    Private Function Format(ByVal value As Object) As String
+        If TypeOf value Is DateTime Then Return CDate(value).ToString("yyyy-MM-dd HH:mm:ss")
+        Return value.ToString()
+    End Function
+End Module
