@@ -60,7 +60,6 @@ Namespace HelpersAutoprov.Enums
             TriggerByBgTask
             SpecificLicense
             LicensedDevices
-            LicensedDevicesForLicenseGroups
         End Enum
 
         Public Enum ServerSyncTypes

@@ -77,7 +77,7 @@ Public Class [Global]
 		If lic.MasterSync IsNot Nothing And c.ServerSyncs IsNot Nothing Then
 			If lic.MasterSync.Enabled Then
 				If lic.MasterSync.IsMasterSyncServer Then
-					Dim sync As Structures.Config.ServerSync = c.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.RequestType.LicensedDevicesForLicenseGroups)
+					Dim sync As Structures.Config.ServerSync = c.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.ServerSyncTypes.BG_AUTOPROV_MS_SYNC)
 					If sync IsNot Nothing Then
 						If sync.IsBgTask Then
 							' BgTaskTimerInMinutes is given in minutes, so 15 becomes 900 seconds.
@@ -165,7 +165,7 @@ Public Class [Global]
 		Dim _conf As Structures.Config = Config.GetConfig(True, 0)
 		If _conf IsNot Nothing Then
 			If _conf.ServerSyncs IsNot Nothing Then
-				Dim sync As Structures.Config.ServerSync = _conf.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.RequestType.LicensedDevicesForLicenseGroups)
+				Dim sync As Structures.Config.ServerSync = _conf.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.ServerSyncTypes.BG_AUTOPROV_MS_SYNC)
 				If sync IsNot Nothing Then
 					If sync.IsBgTask Then
 						MasterSync_Licenses(_conf)
@@ -182,9 +182,9 @@ Public Class [Global]
 		' Any failure is swallowed, so the callback can still set the timer again.
 		Try
 			Dim lic As ServerLicense.Lic = CType(Application("AppVarName_License"), ServerLicense.Lic)
-			Dim sync_results As List(Of Structures.Sync.SyncResult) = MasterSync.SyncLicenses(lic, config, 0, Enums.Sync.RequestType.LicensedDevices, "")
+			Dim sync_results As List(Of Structures.Sync.SyncResult) = MasterSync.SyncLicenses(lic, config, 0, Enums.Sync.RequestType.TriggerByBgTask, "")
 
-			Dim sync As Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.RequestType.LicensedDevicesForLicenseGroups)
+			Dim sync As Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.ServerSyncTypes.BG_AUTOPROV_MS_SYNC)
 			If sync.SaveXmlResults Then
 				Try
 					Dim xml As String = HelpersObnorelPublic.XML.Converts.IndentXML(HelpersObnorelPublic.Data.GenericToXML(Of List(Of Structures.Sync.SyncResult))(sync_results, "SyncResults"))

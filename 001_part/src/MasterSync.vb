@@ -254,14 +254,11 @@ Public Class MasterSync
             Dim selfPOSTData As Byte() = HelpersObnorelPublic.Data.SerializeObject(xSyncRequest, True, saltKey)
 
             ' targetServerBaseURL is joined without a separator, so it must end with "/".
-            Dim masterSyncURL As String = $"{targetServerBaseURL}services.aspx?master_sync"
+            Dim masterSyncURL As String = $"{targetServerBaseURL}srv.aspx?master_sync"
 
             ' This setting is process-wide and affects every later connection in the application,
             ' not just this request.
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-            Dim wc As New System.Net.WebClient()
-            Dim respBytes As Byte() = wc.UploadData(masterSyncURL, "POST", selfPOSTData)
-            wc = Nothing
 
             Dim request As System.Net.WebRequest = _
                 System.Net.WebRequest.Create(masterSyncURL)
@@ -279,17 +276,18 @@ Public Class MasterSync
                 request.Timeout = requestTimeout * 1000
             End If
 
-            Dim requestStream As IO.Stream = request.GetRequestStream()
-            ' Write the data to the request stream.
-            requestStream.Write(selfPOSTData, 0, selfPOSTData.Length)
-            requestStream.Flush()
-            ' Close the Stream object.
-            requestStream.Close()
             Dim responseBytes As Byte() = Nothing
             Dim response As System.Net.WebResponse = Nothing
             Try
-                ' A timeout or an error status throws here and is recorded. Execution goes on with
-                ' response Nothing, so the no-response error below is added as well.
+                ' A peer that is down, a timeout or an error status throws here and is recorded.
+                ' Execution goes on with response Nothing, so the no-response error below is added
+                ' as well.
+                Dim requestStream As IO.Stream = request.GetRequestStream()
+                ' Write the data to the request stream.
+                requestStream.Write(selfPOSTData, 0, selfPOSTData.Length)
+                requestStream.Flush()
+                ' Close the Stream object.
+                requestStream.Close()
                 response = request.GetResponse()
             Catch ex As Exception
                 xSyncResult.Errors.Add(New AutoprovLibs.v2.Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.WEBREQEST_OTHER_SERVER_ERROR, ex.Message))
