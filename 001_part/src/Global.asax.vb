@@ -123,6 +123,8 @@ Public Class [Global]
 	End Sub
 
 
+	Private Shared pBgTaskTimer As Threading.Timer
+
 	Private Enum BgTasks
 		MasterSync_Licenses
 	End Enum
@@ -146,7 +148,9 @@ Public Class [Global]
 		Dim callback As CacheItemRemovedCallback = Nothing
 		Select Case bgTask
 			Case BgTasks.MasterSync_Licenses
-				callback = AddressOf CacheItemRemoved_MasterSyncLicenses
+				' Mono runs removal callbacks inside the cache's lock, where the cache can't be
+				' used, so the job runs on a pool thread.
+				callback = Sub(k, v, r) Threading.ThreadPool.QueueUserWorkItem(Sub(state) CacheItemRemoved_MasterSyncLicenses(k, v, r))
 		End Select
 
 		' NotRemovable keeps memory pressure from removing the item and firing the job early.
@@ -156,6 +160,9 @@ Public Class [Global]
 																			System.Web.Caching.Cache.NoSlidingExpiration, _
 																			System.Web.Caching.CacheItemPriority.NotRemovable, _
 																			callback)
+		' Mono's cache timer stops for good once no timed item is left, so this timer reads the
+		' item when it has expired, and the read removes it and runs the callback.
+		pBgTaskTimer = New Threading.Timer(Sub(state) System.Web.HttpRuntime.Cache.Get(cacheItemName), Nothing, (seconds + 1) * 1000, Threading.Timeout.Infinite)
 	End Sub
 
 	Private Sub CacheItemRemoved_MasterSyncLicenses(ByVal key As String, ByVal value As Object, ByVal reason As CacheItemRemovedReason)
