@@ -14,9 +14,6 @@ Imports Xunit
 ''' </summary>
 <Collection("database")>
 Public Class MasterSyncTests
-    Private Const Salt As String = "shared-salt"
-    Private Shared ReadOnly Newer As New DateTime(2026, 6, 1, 10, 0, 0)
-    Private Shared ReadOnly Older As New DateTime(2025, 1, 1, 10, 0, 0)
 
     Private Shared Function MasterLicence(ParamArray peerURLs As String()) As Lic
         Return New Lic With {.serverGUID = "master", .saltKey = Salt, .autoprovURL = "http://127.0.0.1/",

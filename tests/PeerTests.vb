@@ -11,9 +11,6 @@ Imports Xunit
 ''' </summary>
 <Collection("database")>
 Public Class PeerTests
-    Private Const Salt As String = "shared-salt"
-    Private Shared ReadOnly Newer As New DateTime(2026, 6, 1, 10, 0, 0)
-    Private Shared ReadOnly Older As New DateTime(2025, 1, 1, 10, 0, 0)
 
     Public Shared Function PeerLicence(ByVal guid As String) As Lic
         Return New Lic With {.serverGUID = guid, .saltKey = Salt,

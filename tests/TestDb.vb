@@ -4,6 +4,11 @@ Imports MySqlConnector
 ''' The tests' database (tests/config.ini), through the site's own connection helpers.
 ''' </summary>
 Public Module TestDb
+    ''' <summary>The saltKey of the licences that the tests build, and two record stamps.</summary>
+    Public Const Salt As String = "shared-salt"
+    Public ReadOnly Newer As New DateTime(2026, 6, 1, 10, 0, 0)
+    Public ReadOnly Older As New DateTime(2025, 1, 1, 10, 0, 0)
+
     Public Sub Reset()
         HelpersAutoprov.Application.SetDbConnectionsII(True)
         Exec("DELETE FROM ninja_keys_license_codes; DELETE FROM ninja_keys_license_codes_params; " &
