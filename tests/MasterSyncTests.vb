@@ -41,12 +41,6 @@ Public Class MasterSyncTests
         Return New LoopbackPeer(Function(body) Data.SerializeObject(New SyncResponse With {.LicenseCodes = codes.ToList()}, True, Salt))
     End Function
 
-    Private Shared Sub InsertLicence(ByVal guid As String, ByVal key As String, ByVal stamp As DateTime)
-        TestDb.Exec("INSERT INTO ninja_keys_license_codes VALUES (@p0, @p1, @p2)", guid, key, stamp)
-        TestDb.Exec("INSERT INTO ninja_keys_license_codes_params VALUES (@p0, @p1)", guid, stamp)
-        TestDb.Exec("INSERT INTO ninja_keys_license_codes_phoneids VALUES (@p0, 'phone-1', @p1)", key, stamp)
-    End Sub
-
     Private Shared Function AllRows() As List(Of String)
         Return TestDb.Rows("SELECT * FROM ninja_keys_license_codes ORDER BY GUID").
             Concat(TestDb.Rows("SELECT * FROM ninja_keys_license_codes_params ORDER BY LicenseCodeGUID")).

@@ -28,9 +28,7 @@ Public Class PeerTests
     Public Sub J4_Peer_AnswersByTimeAndByLicenceKey()
         TestDb.Reset()
         For Each row In {New With {.Guid = "gA", .Key = "KEY-A", .Stamp = Newer}, New With {.Guid = "gB", .Key = "KEY-B", .Stamp = Older}}
-            TestDb.Exec("INSERT INTO ninja_keys_license_codes VALUES (@p0, @p1, @p2)", row.Guid, row.Key, row.Stamp)
-            TestDb.Exec("INSERT INTO ninja_keys_license_codes_params VALUES (@p0, @p1)", row.Guid, row.Stamp)
-            TestDb.Exec("INSERT INTO ninja_keys_license_codes_phoneids VALUES (@p0, 'phone-1', @p1)", row.Key, row.Stamp)
+            TestDb.InsertLicence(row.Guid, row.Key, row.Stamp)
             TestDb.Exec("INSERT INTO sync_phoneids_deletes VALUES (@p0, 'phone-9', @p1)", row.Key, row.Stamp)
         Next
         Dim peer As Lic = PeerLicence("peer-1")

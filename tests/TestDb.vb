@@ -15,6 +15,13 @@ Public Module TestDb
              "DELETE FROM ninja_keys_license_codes_phoneids; DELETE FROM sync_phoneids_deletes")
     End Sub
 
+    ''' <summary>A licence code with its params and its phone ID "phone-1".</summary>
+    Public Sub InsertLicence(ByVal guid As String, ByVal key As String, ByVal stamp As DateTime)
+        Exec("INSERT INTO ninja_keys_license_codes VALUES (@p0, @p1, @p2)", guid, key, stamp)
+        Exec("INSERT INTO ninja_keys_license_codes_params VALUES (@p0, @p1)", guid, stamp)
+        Exec("INSERT INTO ninja_keys_license_codes_phoneids VALUES (@p0, 'phone-1', @p1)", key, stamp)
+    End Sub
+
     ''' <summary>Runs the SQL with @p0, @p1, ... bound to the values.</summary>
     Public Sub Exec(ByVal sql As String, ParamArray values As Object())
         Using conn As MySqlConnection = HelpersObnorelPublic.SQL2.Open()
