@@ -111,7 +111,7 @@ Public Class [Global]
 
 	End Sub
 
-	Private Sub Global_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+	Private Sub Application_End(ByVal sender As Object, ByVal e As System.EventArgs)
 
 		' The lock keeps other requests from reading these values while they are cleared.
 		Application.Lock()
@@ -155,7 +155,7 @@ Public Class [Global]
 
 		' NotRemovable keeps memory pressure from removing the item and firing the job early.
 		' Expiry is absolute, so 900 seconds means one run every 15 minutes.
-		System.Web.HttpRuntime.Cache.Insert(cacheItemName, seconds, Nothing, _
+		System.Web.HttpRuntime.Cache.Add(cacheItemName, seconds, Nothing, _
 																			System.DateTime.Now.AddSeconds(seconds), _
 																			System.Web.Caching.Cache.NoSlidingExpiration, _
 																			System.Web.Caching.CacheItemPriority.NotRemovable, _
