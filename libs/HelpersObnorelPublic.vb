@@ -81,9 +81,9 @@ Namespace HelpersObnorelPublic
             Try
                 If decrypt Then
                     Using aes As Aes = CreateAes(saltKey)
-                        aes.IV = bytes.Take(16).ToArray()
+                        aes.IV = bytes.Take(aes.IV.Length).ToArray()
                         Using dec As ICryptoTransform = aes.CreateDecryptor()
-                            bytes = dec.TransformFinalBlock(bytes, 16, bytes.Length - 16)
+                            bytes = dec.TransformFinalBlock(bytes, aes.IV.Length, bytes.Length - aes.IV.Length)
                         End Using
                     End Using
                 End If

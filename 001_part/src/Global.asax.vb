@@ -94,8 +94,7 @@ Public Class [Global]
 		' Session throws for handlers that have no session state, and the Try keeps that from
 		' failing the request.
 		Try
-			Dim sessDbConnIndex As Integer = 0
-			Session.Item("SessDbConnectionIndex") = sessDbConnIndex
+			Session.Item("SessDbConnectionIndex") = 0
 
 		Catch ex As Exception
 

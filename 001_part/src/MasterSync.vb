@@ -66,7 +66,7 @@ Public Class MasterSync
                 Dim countLicenseCodesPhoneIDs As Integer = 0
                 Dim countLicenseCodesParams As Integer = 0
 
-                Dim countLCcodesPhoneids As Integer = 0
+                Dim countPhoneIdsDeletes As Integer = 0
 
                 syncResult.MasterSyncResponse.LicenseCodes.ForEach(Sub(item)
                                                                        Dim existing As AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes = _
@@ -119,7 +119,7 @@ Public Class MasterSync
                 ' Deletes are appended as received, without merging, so the same delete sent by
                 ' two peers appears twice.
                 xPhoneIdsDeletes.AddRange(syncResult.MasterSyncResponse.PhoneIdsDeletes)
-                countLCcodesPhoneids = syncResult.MasterSyncResponse.PhoneIdsDeletes.Count
+                countPhoneIdsDeletes = syncResult.MasterSyncResponse.PhoneIdsDeletes.Count
 
                 ' The server descriptions are filled in after the request, so they are present
                 ' even for a failed peer.
@@ -139,7 +139,7 @@ Public Class MasterSync
                 syncResult.CountLicenseCodes = countLicenseCodes
                 syncResult.CountLicenseCodesPhoneIDs = countLicenseCodesPhoneIDs
                 syncResult.CountLicenseCodesParams = countLicenseCodesParams
-                syncResult.CountLicenseCodesPhoneIDsDeletes = countLCcodesPhoneids
+                syncResult.CountLicenseCodesPhoneIDsDeletes = countPhoneIdsDeletes
 
                 ' With no BG_AUTOPROV_MS_SYNC entry, every peer's result carries this error and no
                 ' stamp is saved.
@@ -307,17 +307,17 @@ Public Class MasterSync
                 response.Close()
             End If
             If Not responseBytes Is Nothing AndAlso responseBytes.Length > 0 Then
-                Dim syncSresponse As AutoprovLibs.v2.Structures.Sync.SyncResponse =
+                Dim syncResponse As AutoprovLibs.v2.Structures.Sync.SyncResponse =
                         HelpersObnorelPublic.Data.DeserializeObject(Of AutoprovLibs.v2.Structures.Sync.SyncResponse)(responseBytes, True, saltKey)
-                If syncSresponse Is Nothing Then
+                If syncResponse Is Nothing Then
                     xSyncResult.Errors.Add(New AutoprovLibs.v2.Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.WEBREQEST_COULD_NOT_CONVERT_RESPONSE_TO_SYNC_RESULT))
                 Else
                     ' Peer errors replace the local list. Only an error-free response becomes
                     ' MasterSyncResponse.
-                    If syncSresponse.Errors.Count > 0 Then
-                        xSyncResult.Errors = syncSresponse.Errors
+                    If syncResponse.Errors.Count > 0 Then
+                        xSyncResult.Errors = syncResponse.Errors
                     Else
-                        xSyncResult.MasterSyncResponse = syncSresponse
+                        xSyncResult.MasterSyncResponse = syncResponse
                     End If
                 End If
             Else

@@ -10,11 +10,9 @@ Partial Class ServerSyncPage
         '---------------------------------------
         'DÉTECTION SI LA LICENCE SERVEUR EST PRÉSENTE
         '---------------------------------------
-        Dim sessionVarname As String
-        sessionVarname = "AppVarName_License"
         ' Application state is shared by all users, not kept per session. If nothing is stored
         ' under this key, the cast gives Nothing, and reading saltKey below then throws.
-        Dim xLicense = CType(Application.Item(sessionVarname), AutoprovLibs.ServerLicense.Lic)
+        Dim xLicense = CType(Application.Item("AppVarName_License"), AutoprovLibs.ServerLicense.Lic)
 
         '---------------------------------------
         'GESTION DE LA REQUETE
