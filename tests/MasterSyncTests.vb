@@ -8,7 +8,7 @@ Imports HelpersObnorelPublic
 Imports Xunit
 
 ''' <summary>
-''' J5 and J6: the master pulls its peers' licences. The licensed master and peers are built here.
+''' The master pulls its peers' licences. The licensed master and peers are built here.
 ''' One test database serves both sides: a peer answers from it, then it is set to the master's
 ''' own rows before the master saves into it.
 ''' </summary>
@@ -48,7 +48,7 @@ Public Class MasterSyncTests
     End Function
 
     <Fact>
-    Public Sub J5_Master_PullsWhatChangedOnItsPeer_SavesIt_DeletesPhoneIds_AndStampsTheConfig()
+    Public Sub Master_PullsWhatChangedOnItsPeer_SavesIt_DeletesPhoneIds_AndStampsTheConfig()
         TestDb.Reset()
         InsertLicence("gA", "KEY-A", Newer)
         InsertLicence("gB", "KEY-B", Older)
@@ -68,7 +68,7 @@ Public Class MasterSyncTests
     End Sub
 
     <Fact>
-    Public Sub J6_Master_PullsOneLicenceOnDemand()
+    Public Sub Master_PullsOneLicenceOnDemand()
         TestDb.Reset()
         InsertLicence("gA", "KEY-A", Newer)
         InsertLicence("gB", "KEY-B", Older)

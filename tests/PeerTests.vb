@@ -7,7 +7,7 @@ Imports HelpersObnorelPublic
 Imports Xunit
 
 ''' <summary>
-''' J4: a peer answers its master. The licensed peer is built here; the site's own licence refuses.
+''' A peer answers its master. The licensed peer is built here; the site's own licence refuses.
 ''' </summary>
 <Collection("database")>
 Public Class PeerTests
@@ -25,7 +25,7 @@ Public Class PeerTests
     End Function
 
     <Fact>
-    Public Sub J4_Peer_AnswersByTimeAndByLicenceKey()
+    Public Sub Peer_AnswersByTimeAndByLicenceKey()
         TestDb.Reset()
         For Each row In {New With {.Guid = "gA", .Key = "KEY-A", .Stamp = Newer}, New With {.Guid = "gB", .Key = "KEY-B", .Stamp = Older}}
             TestDb.InsertLicence(row.Guid, row.Key, row.Stamp)
@@ -56,7 +56,7 @@ Public Class PeerTests
     End Sub
 
     <Fact>
-    Public Sub J4_Peer_RefusesEachBadRequest_WithItsError()
+    Public Sub Peer_RefusesEachBadRequest_WithItsError()
         Dim request As New SyncRequest With {.RequestType = Sync.RequestType.TriggerByBgTask, .TargetServer = "peer-1"}
         Dim disabled As Lic = PeerLicence("peer-1")
         disabled.MasterSync.Enabled = False
@@ -76,7 +76,7 @@ Public Class PeerTests
     End Sub
 
     <Fact>
-    Public Sub J4_SrvAspx_WithoutMasterSync_RendersItsPage()
+    Public Sub SrvAspx_WithoutMasterSync_RendersItsPage()
         Dim html As String = New WebClient().DownloadString(SiteTests.SiteUrl & "srv.aspx")
         Assert.Contains("<form method=""post"" action=""srv.aspx"" id=""form1"">", html)
     End Sub

@@ -3,7 +3,7 @@ Imports AutoprovLibs.v2.Structures.Sync
 Imports Xunit
 
 ''' <summary>
-''' J1-J3 through the running site: ./test serves a copy of the site folder, with this project's
+''' Through the running site: ./test serves a copy of the site folder, with this project's
 ''' config.ini, at SITE_URL.
 ''' </summary>
 <Collection("database")>
@@ -15,7 +15,7 @@ Public Class SiteTests
     End Function
 
     <Fact>
-    Public Sub J1_BeginRequest_StoresTheLicence_ThatSrvAspxAnswersWith()
+    Public Sub BeginRequest_StoresTheLicence_ThatSrvAspxAnswersWith()
         ' srv.aspx reads the licence that Global_BeginRequest stored; the stand-in refuses, and the
         ' refusal comes back encrypted (its saltKey is empty) as the whole data.bin body.
         Dim request As New AutoprovLibs.v2.Structures.Sync.SyncRequest With {.TargetServer = "any"}
@@ -29,7 +29,7 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub J1_DatabaseCheck_FollowsConfigIni_AndFailsWhenNoDatabaseAnswers()
+    Public Sub DatabaseCheck_FollowsConfigIni_AndFailsWhenNoDatabaseAnswers()
         HelpersAutoprov.Application.SetDbConnectionsII(True)
         Assert.Contains("Database=autoprov_test", HelpersObnorelPublic.SQL2.ConnectionString)
         Assert.True(HelpersObnorelPublic.SQL2.DbIsAccessible())
@@ -43,7 +43,7 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub J2_AspxResponses_CarryNoCacheHeaders()
+    Public Sub AspxResponses_CarryNoCacheHeaders()
         Using response As HttpWebResponse = GetPage("index.aspx")
             Assert.Contains("no-cache", response.Headers("Cache-Control"))
             Assert.Contains("no-store", response.Headers("Cache-Control"))
@@ -52,7 +52,7 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub J3_IndexAspx_AnswersWithItsPage()
+    Public Sub IndexAspx_AnswersWithItsPage()
         Using response As HttpWebResponse = GetPage("index.aspx")
             Assert.Equal(HttpStatusCode.OK, response.StatusCode)
             Dim html As String = New IO.StreamReader(response.GetResponseStream()).ReadToEnd()
